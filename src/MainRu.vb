@@ -15,6 +15,10 @@ Module MainRu
             SaveData()
             Exit Sub
         End If
+        If Args.Length > 0 AndAlso Args(0) = "send" Then
+            If Args.Length > 1 Then SendMail(Console.In.ReadToEnd, Args(1)) Else SendMail(Console.In.ReadToEnd)
+            Exit Sub
+        End If
         ReDim Gml(Args.Length - 1)
         For I As Integer = 0 To Args.Length - 1
             Gml(I) = Val(Args(I))
