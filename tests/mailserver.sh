@@ -27,8 +27,6 @@ userdb {
 END
 chown -R nobody:nogroup "$D"
 chmod 755 "$D"
-dovecot -c "$D/dovecot.conf"
+dovecot -c "$D/dovecot.conf" 2>>"$D/dovecot.log" || { cat "$D/dovecot.log"; exit 1; }
 nohup /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox "$D/Maildir" > "$D/smtp.log" 2>&1 &
-for P in 110 25; do
-  for I in $(seq 50); do (exec 3<>/dev/tcp/127.0.0.1/$P) 2>/dev/null && break; sleep 0.2; done
-done
+timeout 20 bash -c 'until (exec 3<>/dev/tcp/127.0.0.1/25) 2>/dev/null; do sleep 0.2; done' || { cat "$D/smtp.log"; exit 1; }
