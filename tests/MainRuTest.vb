@@ -75,4 +75,20 @@ Public Class MainRuTest
         SaveData()
         Assert.Contains("サーバがありません", Run(""))
     End Sub
+
+    <Fact>
+    Public Sub SendDeliversTheReport()
+        Ready("mltpass")
+        Run("本文です" & vbLf & "二行目", "send", "件名")
+        Dim M As String = Mails.Single
+        Assert.Matches("(?m)^From: me@mlt\.test\r?$", M)
+        Assert.Matches("(?m)^To: mlt@localhost\r?$", M)
+        Assert.Matches("(?m)^Content-Transfer-Encoding: quoted-printable\r?$", M)
+        Dim Q As String = Regex.Replace(M.Substring(M.IndexOf(vbLf & vbLf) + 2).TrimEnd, "=\r?\n", "")
+        Dim B As New List(Of Byte), I As Integer = 0
+        Do While I < Q.Length
+            If Q(I) = "=" Then B.Add(Convert.ToByte(Q.Substring(I + 1, 2), 16)) : I += 3 Else B.Add(AscW(Q(I))) : I += 1
+        Loop
+        Assert.Equal("本文です" & vbLf & "二行目", Encoding.GetEncoding("iso-2022-jp").GetString(B.ToArray))
+    End Sub
 End Class
