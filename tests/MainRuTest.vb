@@ -10,14 +10,18 @@ Public Class MainRuTest
         Return W.ToString
     End Function
 
+    Private Function Files() As String()
+        Return Directory.GetFiles(Path.Combine(Md, "cur")).Concat(Directory.GetFiles(Path.Combine(Md, "new"))).ToArray
+    End Function
+
     Private Function Mails() As String()
-        Return Directory.GetFiles(Path.Combine(Md, "cur")).Concat(Directory.GetFiles(Path.Combine(Md, "new"))).Select(AddressOf File.ReadAllText).ToArray
+        Return Files.Select(AddressOf File.ReadAllText).ToArray
     End Function
 
     ' 設定を書き、受信箱を空にしてからメールを入れる
     Private Sub Ready(ByVal Pass As String, ParamArray Subjects() As String)
         Run(Join({"127.0.0.1", "127.0.0.1", "mlt", Pass, "me@mlt.test", "mlt@localhost", ""}, vbLf), "set")
-        For Each F As String In Directory.GetFiles(Path.Combine(Md, "cur")).Concat(Directory.GetFiles(Path.Combine(Md, "new")))
+        For Each F As String In Files()
             File.Delete(F)
         Next
         For I As Integer = 0 To Subjects.Length - 1
