@@ -4,7 +4,7 @@
 set -e
 D=$(realpath -m "${1:?folder}")
 command -v dovecot >/dev/null && /usr/bin/python3 -c "import aiosmtpd" 2>/dev/null ||
-  { apt-get update -q && apt-get install -y -q dovecot-pop3d python3-aiosmtpd; }
+  { apt-get update -q && DEBIAN_FRONTEND=noninteractive apt-get install -y -q dovecot-pop3d python3-aiosmtpd; }
 mkdir -p "$D"/Maildir/{cur,new,tmp}
 echo "mlt:{PLAIN}mltpass" > "$D/passwd"
 cat > "$D/dovecot.conf" <<END
