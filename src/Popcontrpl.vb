@@ -72,7 +72,7 @@ Public Class Popcontrpl
                             buf = Enc.GetBytes("TOP " & I.ToString & " 1" & vbCrLf)
                         End If
                         Strm.Write(buf, 0, buf.Length)
-                        If Not ReadData(Redata, 10000, vbCrLf & "." & vbCrLf) Then EndRu("受信失敗")
+                        If Not ReadData(Redata, 10000, vbCrLf & "." & vbCrLf) Then EndRu("受信失敗") : Exit Sub
                         PStop = 0
                         If OKm Then RaiseEvent SendMsg(Redata)
                         RaiseEvent SendMsgTop(Redata)
@@ -83,13 +83,13 @@ Public Class Popcontrpl
                                 RaiseEvent PopMsg(I.ToString & "読み込み中")
                                 buf = Enc.GetBytes("RETR " & I.ToString & vbCrLf)
                                 Strm.Write(buf, 0, buf.Length)
-                                If Not ReadData(Redata, 10000, vbCrLf & "." & vbCrLf) Then EndRu("読み込み失敗")
+                                If Not ReadData(Redata, 10000, vbCrLf & "." & vbCrLf) Then EndRu("読み込み失敗") : Exit Sub
                                 RaiseEvent SendMsg(Redata)
                             Case 9
                                 RaiseEvent PopMsg(I.ToString & "削除中")
                                 buf = Enc.GetBytes("DELE " & I.ToString & vbCrLf)
                                 Strm.Write(buf, 0, buf.Length)
-                                If Not ReadData(Redata, 10000, vbCrLf) Then EndRu("削除失敗")
+                                If Not ReadData(Redata, 10000, vbCrLf) Then EndRu("削除失敗") : Exit Sub
                             Case 100
                                 Exit For
                         End Select

@@ -3,8 +3,12 @@ Public Class MainRuTest
     Private ReadOnly Md As String = Environment.GetEnvironmentVariable("MAILDIR")
 
     Private Function Run(ByVal Inp As String, ParamArray Args() As String) As String
+        Return Run(New StringReader(Inp), Args)
+    End Function
+
+    Private Function Run(ByVal Inp As TextReader, ParamArray Args() As String) As String
         Dim W As New StringWriter
-        Console.SetIn(New StringReader(Inp))
+        Console.SetIn(Inp)
         Console.SetOut(W)
         MainRu.Main(Args)
         Return W.ToString
@@ -78,7 +82,25 @@ Public Class MainRuTest
         Setting(1) = ""
         SaveData()
         Assert.Contains("サーバがありません", Run(""))
+        ' 途中でメールが消えると RETR/TOP が失敗し、そこで終わる
+        Ready("mltpass", "S1", "S2")
+        Assert.EndsWith("受信失敗", Run(New Cutting("r", Me)).TrimEnd)
+        Ready("mltpass", "S1", "S2")
+        Assert.EndsWith("読み込み失敗", Run(New Cutting(vbLf & "r", Me)).TrimEnd)
     End Sub
+
+    ' "r" を読んだとき Maildir を空にする入力
+    Private Class Cutting : Inherits StringReader
+        Private ReadOnly T As MainRuTest
+        Public Sub New(ByVal Inp As String, ByVal T As MainRuTest)
+            MyBase.New(Inp) : Me.T = T
+        End Sub
+        Public Overrides Function ReadLine() As String
+            Dim L As String = MyBase.ReadLine()
+            If L = "r" Then Array.ForEach(T.Files, AddressOf File.Delete)
+            Return L
+        End Function
+    End Class
 
     <Fact>
     Public Sub SendDeliversTheReport()
