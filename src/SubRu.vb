@@ -31,6 +31,7 @@ Module SubRu
                 .Send(Mm)
             End With
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -40,17 +41,18 @@ Module SubRu
             Dim I As Integer
             Dim Random As New Random(1416)
             If Not Directory.Exists(SfD) Then Directory.CreateDirectory(SfD)
-            Dim Fs As New FileStream(FileN, FileMode.Create, FileAccess.Write)
-            Dim Sv As String = Join(Setting, Chr(9))
-            Dim B() As Byte = Enc.GetBytes(Sv)
-            Dim C(B.Length) As Byte
-            Random.NextBytes(C)
-            For I = 0 To B.Length - 1
-                B(I) = B(I) Xor C(I)
-            Next
-            Fs.Write(B, 0, B.Length)
-            Fs.Close()
+            Using Fs As New FileStream(FileN, FileMode.Create, FileAccess.Write)
+                Dim Sv As String = Join(Setting, Chr(9))
+                Dim B() As Byte = Enc.GetBytes(Sv)
+                Dim C(B.Length) As Byte
+                Random.NextBytes(C)
+                For I = 0 To B.Length - 1
+                    B(I) = B(I) Xor C(I)
+                Next
+                Fs.Write(B, 0, B.Length)
+            End Using
         Catch ex As Exception
+            Throw
 
         Finally
             SaveData2()
@@ -96,18 +98,19 @@ Module SubRu
             Dim I As Integer
             Dim Random As New Random(8767)
             If Not Directory.Exists(SfD) Then Directory.CreateDirectory(SfD)
-            Dim Fs As New FileStream(FileN2, FileMode.Create, FileAccess.Write)
+            Using Fs As New FileStream(FileN2, FileMode.Create, FileAccess.Write)
 
-            Dim Sv As String = Join(AdsA, Chr(9)) & vbCr & Join(AdsB, Chr(9))
-            Dim B() As Byte = Enc.GetBytes(Sv)
-            Dim C(B.Length) As Byte
-            Random.NextBytes(C)
-            For I = 0 To B.Length - 1
-                B(I) = B(I) Xor C(I)
-            Next
-            Fs.Write(B, 0, B.Length)
-            Fs.Close()
+                Dim Sv As String = Join(AdsA, Chr(9)) & vbCr & Join(AdsB, Chr(9))
+                Dim B() As Byte = Enc.GetBytes(Sv)
+                Dim C(B.Length) As Byte
+                Random.NextBytes(C)
+                For I = 0 To B.Length - 1
+                    B(I) = B(I) Xor C(I)
+                Next
+                Fs.Write(B, 0, B.Length)
+            End Using
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
