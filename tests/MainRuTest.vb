@@ -25,9 +25,7 @@ Public Class MainRuTest
     ' 設定を書き、受信箱を空にしてからメールを入れる
     Private Sub Ready(ByVal Pass As String, ParamArray Subjects() As String)
         Run(Join({"127.0.0.1", "127.0.0.1", "mlt", Pass, "me@mlt.test", "mlt@localhost", ""}, vbLf), "set")
-        For Each F As String In Files()
-            File.Delete(F)
-        Next
+        Array.ForEach(Files, AddressOf File.Delete)
         For I As Integer = 0 To Subjects.Length - 1
             File.WriteAllText(Path.Combine(Md, "new", (1000 + I) & ".M" & Now.Ticks & ".mlt"), "Subject: " & Subjects(I) & vbCrLf & vbCrLf & "body-" & Subjects(I) & vbCrLf)
         Next
