@@ -17,13 +17,11 @@ Module SubRu
     Public Sub SendMail(ByVal Data As String, Optional ByVal M_Title As String = "名番レポート")
         Try
             Dim Mm As New MailMessage, Sm As New SmtpClient()
-            Dim named() As Byte = System.Text.Encoding.GetEncoding("iso-2022-jp").GetBytes(M_Title)
-            Dim send_subject As String = "=?iso-2022-jp?B?" + System.Convert.ToBase64String(named) + "?="
             With Mm
                 .BodyEncoding = Enc
                 .From = New MailAddress(Setting(5), "", Enc)
                 .To.Add(New MailAddress(Setting(6), "", Enc))
-                .Subject = send_subject
+                .Subject = "=?iso-2022-jp?B?" + Convert.ToBase64String(Enc.GetBytes(M_Title)) + "?="
                 .Body = Data
             End With
             With Sm
