@@ -47,7 +47,7 @@ Public Class Popcontrpl
             buf = Enc.GetBytes("STAT" & vbCrLf)
             Strm.Write(buf, 0, buf.Length)
             If Not ReadData(Redata, 10000, vbCrLf) Then EndRu("メールが取得できません") : Exit Sub
-            Dim M() As String = Split(Redata.ToString, " ")
+            Dim M() As String = Split(Redata, " ")
             If M.Length = 0 Or M.Length = 1 Then EndRu("メールカウント異常") : Exit Sub
             Dim Count As Long = Val(M(1)), I As Long
             PStop = 0

@@ -80,7 +80,7 @@ Module SubRu
 
             Dim Sr As String = Enc.GetChars(B)
             Dim St() As String
-            St = Sr.Split(CChar(Chr(9)))
+            St = Sr.Split(Chr(9))
             For I = 0 To Setting.Length - 1
                 If St.Length = I Then Exit Sub
                 Setting(I) = St(I)
@@ -135,12 +135,11 @@ Module SubRu
             Dim Sr As String = Enc.GetChars(B)
             Dim St() As String
             St = Sr.Split(CChar(vbCr))
-            AdsA = St(0).Split(CChar(Chr(9)))
-            AdsB = St(1).Split(CChar(Chr(9)))
+            AdsA = St(0).Split(Chr(9))
+            AdsB = St(1).Split(Chr(9))
         Catch ex As Exception
             ReDim AdsA(-1)
             ReDim AdsB(-1)
-        Finally
         End Try
     End Sub
     Public Ct1 As Integer, Ct2 As Integer, Ct3 As Integer
