@@ -133,24 +133,24 @@ Public Class Popcontrpl
 
     Private Function ReadData(ByRef Redata As String, ByVal R_Time As Long, ByVal E_Code As String) As Boolean
         Try
-            Dim Buf(4096) As Byte, Len1 As Integer, Line As Boolean
+            Dim Buf(4096) As Byte, Len1 As Integer, Waiting As Boolean
             Dim Me2 As New MemoryStream, Mt As New Stopwatch()
             Redata = ""
             Dim StrD As String
             Do
                 If Not PopStart Then Redata = "-ERR Cyancel" : Return False
                 If Not Strm.DataAvailable Then
-                    If Not Line Then
+                    If Not Waiting Then
                         Mt.Reset()
                         Mt.Start()
-                        Line = True
+                        Waiting = True
                     ElseIf Mt.ElapsedMilliseconds > R_Time Then
                         Redata = "-ERR TimeOver"
                         Return False
                     End If
                     Continue Do
                 End If
-                Line = False
+                Waiting = False
                 Len1 = Strm.Read(Buf, 0, 4096)
                 Me2.Write(Buf, 0, Len1)
                 StrD = SubRu.DfEnc.GetChars(Me2.ToArray)
