@@ -44,7 +44,7 @@ Module MainRu
         Return Trim(Console.ReadLine())
     End Function
 
-    Private Sub Pop_PopMsg(ByVal Data As String) Handles Pop.PopMsg, Pop.PopError, Pop.PopEnd
+    Private Sub Pop_PopMsg(ByVal Data As String) Handles Pop.PopMsg, Pop.PopError, Pop.PopEnd, Pop.SendMsg
         Console.WriteLine(Data)
     End Sub
 
@@ -62,9 +62,5 @@ Module MainRu
             Case "q" : Pop.PStop = 100
             Case Else : Pop.PStop = -1
         End Select
-    End Sub
-
-    Private Sub Pop_SendMsg(ByVal Data As String) Handles Pop.SendMsg
-        Console.WriteLine(Data)
     End Sub
 End Module
